@@ -247,6 +247,9 @@ Public Class mngExcelD
             Else
                 CType(m_objExcelSheet, Excel.Worksheet).Copy(, m_objExcelSheet)
             End If
+            ' Excel makes the copy the active sheet: it becomes the current sheet and takes the new
+            ' name.
+            m_objExcelSheet = CType(m_objExcelBook.ActiveSheet, Excel.Worksheet)
             CType(m_objExcelSheet, Excel.Worksheet).Name = strPasteSheetName
             CType(m_objExcelSheet, Excel.Worksheet).Activate()
         Catch ex As Exception

@@ -452,10 +452,12 @@ Public Class mngExcelD
                 Next intCol
                 ' Stops filling the array once the row limit in m_intRowMax would be passed. With
                 ' intRowTop = 1, the last row index copied is 65533. The remaining rows of
-                ' objDataTable are dropped after a warning.
+                ' objDataTable are dropped after a warning, and the range below covers only the
+                ' rows copied.
                 If intRow >= (m_intRowMax - 1) - intRowTop Then
                     strObj = "出力データ行数が Excel が扱える行数の上限を上回りましたので" & vbCrLf & "残りの行を切り捨てます。"
                     MsgBox(strObj, MsgBoxStyle.Exclamation, mcst_strProgramName)
+                    intRowCount = intRow + 1
                     Exit For
                 End If
             Next intRow

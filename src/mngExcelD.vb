@@ -590,7 +590,7 @@ Public Class mngExcelD
         Dim strMessage As String = ""
         Try
             ' Turns off Excel's delete confirmation so matching sheets go without a dialog. It is
-            ' switched back on after the Try block.
+            ' switched back on after the loop.
             m_objExcel.DisplayAlerts = False
             For Each objSheet In m_objExcelBook.Worksheets
                 ' The index only advances when a sheet is kept, because deleting sheet n shifts
@@ -603,6 +603,7 @@ Public Class mngExcelD
                     intSheet = intSheet + 1
                 End If
             Next
+            m_objExcel.DisplayAlerts = True
         Catch ex As Exception
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの削除に失敗しました。"
@@ -612,7 +613,6 @@ Public Class mngExcelD
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
         End Try
-        m_objExcel.DisplayAlerts = True
     End Sub
 #End Region
 

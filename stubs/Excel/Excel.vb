@@ -181,12 +181,12 @@ End Class
 
 ' A block of cells, 1-based from Top/Left to Bottom/Right.
 Public Class Range
-    Private ReadOnly m_objBook As HSSFWorkbook
+    Friend ReadOnly Book As HSSFWorkbook
     Private ReadOnly m_objSheet As ISheet
     Friend ReadOnly Top, Left, Bottom, Right As Integer
 
     Friend Sub New(ByVal objBook As HSSFWorkbook, ByVal objSheet As ISheet, ByVal intTop As Integer, ByVal intLeft As Integer, ByVal intBottom As Integer, ByVal intRight As Integer)
-        m_objBook = objBook
+        Book = objBook
         m_objSheet = objSheet
         Top = intTop
         Left = intLeft
@@ -222,34 +222,33 @@ Public Class Range
 
     Public ReadOnly Property Font As Font
         Get
-            Return New Font(m_objBook, Me)
+            Return New Font(Me)
         End Get
     End Property
 End Class
 
 Public Class Font
-    Private ReadOnly m_objBook As HSSFWorkbook
     Private ReadOnly m_objRange As Range
 
-    Friend Sub New(ByVal objBook As HSSFWorkbook, ByVal objRange As Range)
-        m_objBook = objBook
+    Friend Sub New(ByVal objRange As Range)
         m_objRange = objRange
     End Sub
 
     ' Changes only the weight of each cell's font, keeping the rest of its style.
     Public WriteOnly Property Bold As Boolean
         Set(ByVal value As Boolean)
+            Dim objBook As HSSFWorkbook = m_objRange.Book
             For Each objItem In m_objRange.EachCell()
-                Dim objFont As IFont = objItem.Item1.CellStyle.GetFont(m_objBook)
+                Dim objFont As IFont = objItem.Item1.CellStyle.GetFont(objBook)
                 If objFont.IsBold = value Then Continue For
-                Dim objNew As IFont = m_objBook.FindFont(If(value, FontBoldWeight.Bold, FontBoldWeight.Normal), objFont.Color, CShort(objFont.FontHeight),
-                                                         objFont.FontName, objFont.IsItalic, objFont.IsStrikeout, objFont.TypeOffset, objFont.Underline)
+                Dim objNew As IFont = objBook.FindFont(If(value, FontBoldWeight.Bold, FontBoldWeight.Normal), objFont.Color, CShort(objFont.FontHeight),
+                                                       objFont.FontName, objFont.IsItalic, objFont.IsStrikeout, objFont.TypeOffset, objFont.Underline)
                 If objNew Is Nothing Then
-                    objNew = m_objBook.CreateFont()
+                    objNew = objBook.CreateFont()
                     objNew.CloneStyleFrom(objFont)
                     objNew.IsBold = value
                 End If
-                CellUtil.SetFont(objItem.Item1, m_objBook, objNew)
+                CellUtil.SetFont(objItem.Item1, objBook, objNew)
             Next
         End Set
     End Property

@@ -592,11 +592,12 @@ Public Class mngExcelD
             ' Turns off Excel's delete confirmation so matching sheets go without a dialog. It is
             ' switched back on after the loop.
             m_objExcel.DisplayAlerts = False
-            For Each objSheet In m_objExcelBook.Worksheets
+            For Each objSheet In m_objExcelBook.Worksheets.Cast(Of Excel.Worksheet).ToList()
                 ' The index only advances when a sheet is kept, because deleting sheet n shifts
-                ' every later sheet down to n. The For Each only bounds the number of passes, and
-                ' the name tested is always read through intSheet. Matching is a case-insensitive
-                ' substring test, so the keyword "tmp" also removes "Tmp1" and "OLDTMP".
+                ' every later sheet down to n. The For Each runs over a list taken before the first
+                ' delete, so it makes one pass per sheet, and the name tested is always read through
+                ' intSheet. Matching is a case-insensitive substring test, so the keyword "tmp" also
+                ' removes "Tmp1" and "OLDTMP".
                 If InStr(m_objExcelBook.Worksheets.Item(intSheet).name, strKeyword, CompareMethod.Text) <> 0 Then
                     m_objExcelBook.Worksheets.Item(intSheet).Delete()
                 Else

@@ -255,7 +255,7 @@ Public Class mngExcelDTests
 
     <Fact>
     Public Sub DeleteSheetsByKeywordIgnoringCase()
-        Dim objExcel = Open("tmp1", "Keep", "OLDTMP", "x")
+        Dim objExcel = Open("tmp1", "tmp2", "tmp3", "Keep", "OLDTMP", "x")
         objExcel.gsub_delSheets("tmp")
         Assert.Equal({"Keep", "x"}, Names(Saved(objExcel)))
     End Sub

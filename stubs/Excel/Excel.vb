@@ -102,13 +102,14 @@ Public Class Sheets
         Return CType(After, Worksheet).Index + 1
     End Function
 
-    ' A snapshot of the sheets, so that deleting inside For Each still visits each of them once.
-    Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-        Dim objSheets As New List(Of Worksheet)
-        For intIndex As Integer = 1 To Count
-            objSheets.Add(Item(intIndex))
-        Next
-        Return objSheets.GetEnumerator()
+    ' Reads the sheets by number as it goes: a delete inside For Each moves the later sheets down,
+    ' so the one after it is passed over and the loop ends early.
+    Public Iterator Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+        Dim intIndex As Integer = 1
+        Do While intIndex <= Count
+            Yield Item(intIndex)
+            intIndex += 1
+        Loop
     End Function
 End Class
 

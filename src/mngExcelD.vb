@@ -56,7 +56,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "新規ファイル生成に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             ' Every failure path in this class follows the same rule: show a message box, then
@@ -87,7 +87,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "指定されたファイル：" & strReadFileName & " を開くのに失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -107,7 +107,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "指定されたシート番号：" & intSheetNo & " がありません" & vbCrLf & "正しいシート番号を指定して下さい"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -122,7 +122,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "指定されたシート名：" & strSheetName & " がありません" & vbCrLf & "正しいシート名を指定して下さい"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -156,7 +156,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "指定されたファイル：" & strReadFileName & " を開くのに失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -184,7 +184,7 @@ Public Class mngExcelD
                 If (m_blnErrorMessage = True) Then
                     strMessage = "指定されたシート名：" & strSheetName & " がありません" & vbCrLf & "正しいシート名を指定して下さい"
                 Else
-                    strMessage = ex.Message.ToString
+                    strMessage = ex.Message
                 End If
                 MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
                 Call gsub_setClose()
@@ -193,7 +193,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "指定されたファイル：" & strReadFileName & " を開くのに失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -218,12 +218,12 @@ Public Class mngExcelD
             End If
             ' Looks the new sheet up by name so that it becomes the current sheet.
             m_objExcelSheet = CType(m_objExcelBook.Worksheets.Item(strAddSheetName), Excel.Worksheet)
-            CType(m_objExcelSheet, Excel.Worksheet).Activate()
+            m_objExcelSheet.Activate()
         Catch ex As Exception
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの追加に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -243,20 +243,20 @@ Public Class mngExcelD
             If blnTop = True Then
                 ' With blnTop the copy goes before the first sheet, otherwise directly after the
                 ' source.
-                CType(m_objExcelSheet, Excel.Worksheet).Copy(m_objExcelBook.Worksheets.Item(1))
+                m_objExcelSheet.Copy(m_objExcelBook.Worksheets.Item(1))
             Else
-                CType(m_objExcelSheet, Excel.Worksheet).Copy(, m_objExcelSheet)
+                m_objExcelSheet.Copy(, m_objExcelSheet)
             End If
             ' Excel makes the copy the active sheet: it becomes the current sheet and takes the new
             ' name.
             m_objExcelSheet = CType(m_objExcelBook.ActiveSheet, Excel.Worksheet)
-            CType(m_objExcelSheet, Excel.Worksheet).Name = strPasteSheetName
-            CType(m_objExcelSheet, Excel.Worksheet).Activate()
+            m_objExcelSheet.Name = strPasteSheetName
+            m_objExcelSheet.Activate()
         Catch ex As Exception
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートのコピーに失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -278,13 +278,13 @@ Public Class mngExcelD
             ' The current sheet moves to strAfterSheetName, since m_objExcelSheet may have pointed
             ' at the sheet just deleted.
             m_objExcelSheet = CType(m_objExcelBook.Worksheets.Item(strAfterSheetName), Excel.Worksheet)
-            CType(m_objExcelSheet, Excel.Worksheet).Activate()
+            m_objExcelSheet.Activate()
             m_objExcel.DisplayAlerts = True
         Catch ex As Exception
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの削除に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -306,7 +306,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -320,7 +320,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -334,7 +334,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -348,7 +348,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -362,7 +362,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -376,7 +376,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの移動に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -392,14 +392,14 @@ Public Class mngExcelD
     Public Sub gsub_setValue(ByVal intRow As Integer, ByVal intCol As Integer, ByVal strValue As String, Optional ByVal blnBold As Boolean = False)
         Dim strMessage As String = ""
         Try
-            CType(m_objExcelSheet, Excel.Worksheet).Cells(intRow, intCol).value = strValue
+            m_objExcelSheet.Cells(intRow, intCol).value = strValue
             ' Bold is always set, so the default False also clears bold already on the cell.
-            CType(m_objExcelSheet, Excel.Worksheet).Cells(intRow, intCol).Font.Bold = blnBold
+            m_objExcelSheet.Cells(intRow, intCol).Font.Bold = blnBold
         Catch ex As Exception
             If (m_blnErrorMessage = True) Then
                 strMessage = "Cell(" & intRow & ", " & intCol & ") への " & strValue & " のセットに失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -436,8 +436,8 @@ Public Class mngExcelD
                 ' Headers are written one cell at a time, in bold. DataTable columns are 0-based
                 ' while Excel cells are 1-based, hence the -1 offsets.
                 For intCol = 1 To intColCount
-                    CType(m_objExcelSheet, Excel.Worksheet).Cells(intRow + intRowTop - 1, intCol + intColLeft - 1).value = objDataTable.Columns(intCol - 1).ColumnName.ToString.Trim
-                    CType(m_objExcelSheet, Excel.Worksheet).Cells(intRow + intRowTop - 1, intCol + intColLeft - 1).Font.Bold = True
+                    m_objExcelSheet.Cells(intRow + intRowTop - 1, intCol + intColLeft - 1).value = objDataTable.Columns(intCol - 1).ColumnName.Trim
+                    m_objExcelSheet.Cells(intRow + intRowTop - 1, intCol + intColLeft - 1).Font.Bold = True
                 Next intCol
                 ' Pushes the data down one row so it starts under the header row.
                 intOffset = 1
@@ -462,9 +462,9 @@ Public Class mngExcelD
                 End If
             Next intRow
             '
-            xlMyRngT = CType(m_objExcelSheet, Excel.Worksheet).Cells(intRowTop + intOffset, intColLeft)
-            xlMyRngB = CType(m_objExcelSheet, Excel.Worksheet).Cells(intRowCount + intRowTop + intOffset - 1, intColCount + intColLeft - 1)
-            xlMyRngD = CType(m_objExcelSheet, Excel.Worksheet).Range(xlMyRngT, xlMyRngB)
+            xlMyRngT = m_objExcelSheet.Cells(intRowTop + intOffset, intColLeft)
+            xlMyRngB = m_objExcelSheet.Cells(intRowCount + intRowTop + intOffset - 1, intColCount + intColLeft - 1)
+            xlMyRngD = m_objExcelSheet.Range(xlMyRngT, xlMyRngB)
             xlMyRngD.Value = objValue
 
         Catch ex As Exception
@@ -472,7 +472,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strObj = "Cell(" & intRow & ", " & intCol & ") へのデータテーブルのセットに失敗しました。"
             Else
-                strObj = ex.Message.ToString
+                strObj = ex.Message
             End If
             MsgBox(strObj, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -504,7 +504,7 @@ Public Class mngExcelD
                 ' blnConfirm defaults to False, so an existing file is overwritten without asking.
                 ' SaveAs on a worksheet saves the whole workbook under the new name.
                 m_objExcel.DisplayAlerts = blnConfirm
-                CType(m_objExcelSheet, Excel.Worksheet).SaveAs(strFileName)
+                m_objExcelSheet.SaveAs(strFileName)
                 m_objExcel.DisplayAlerts = True
                 ' True only once SaveAs has returned without error.
                 gfnc_blnSave = True
@@ -513,7 +513,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "ファイルの保存に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -567,7 +567,7 @@ Public Class mngExcelD
         Try
             If target IsNot Nothing Then
                 ' Any error from the release is swallowed.
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(target)
+                Marshal.ReleaseComObject(target)
             End If
         Catch ex As Exception
         Finally
@@ -609,7 +609,7 @@ Public Class mngExcelD
             If (m_blnErrorMessage = True) Then
                 strMessage = "シートの削除に失敗しました。"
             Else
-                strMessage = ex.Message.ToString
+                strMessage = ex.Message
             End If
             MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
@@ -642,10 +642,10 @@ Public Class mngExcelD
         objSheet = Nothing
         ' Worksheets is 1-based while the array is 0-based, hence intCounter + 1. The array grows
         ' by one element per sheet, and names are trimmed.
-        For intCounter = 0 To CType(m_objExcelBook.Worksheets.Count - 1, Integer)
+        For intCounter = 0 To m_objExcelBook.Worksheets.Count - 1
             ReDim Preserve strSheetNames(intCounter)
             objSheet = m_objExcelBook.Worksheets(intCounter + 1)
-            strSheetNames(intCounter) = objSheet.Name.ToString.Trim
+            strSheetNames(intCounter) = objSheet.Name.Trim
         Next
         '
         mfnc_strSheetNames = strSheetNames
@@ -706,7 +706,7 @@ Public Class mngExcelD
 
             For intCounter = 0 To strFileNames.Length - 1
                 objDataRow = objDataTable.NewRow()
-                objDataRow.Item(0) = strFileNames(intCounter).ToString
+                objDataRow.Item(0) = strFileNames(intCounter)
                 objDataTable.Rows.Add(objDataRow)
             Next
         End If

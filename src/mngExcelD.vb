@@ -42,9 +42,7 @@ Public Class mngExcelD
     '==《クラス 生成時 : 		コンストラクタ 		:	起動》==
     '---------------------------------------------------------
     Public Sub New()
-        Dim intCounter As Integer
         Dim strMessage As String = ""
-        intCounter = 0
         Try
             '新しい Microsoft Excel ブックを作成します
             m_objExcel = New Excel.ApplicationClass
@@ -421,14 +419,12 @@ Public Class mngExcelD
         Dim intRow As Integer
         Dim intCol As Integer = 1
         Dim intOffset As Integer = 0
-        Dim strObj As String = ""
         Dim xlMyRngT As Excel.Range
         Dim xlMyRngB As Excel.Range
         Dim xlMyRngD As Excel.Range
         Dim strMessage As String = ""
 
         Try
-            intRowCount = objDataTable.Rows.Count
             intColCount = objDataTable.Columns.Count
             '
             intRow = 1
@@ -455,8 +451,8 @@ Public Class mngExcelD
                 ' objDataTable are dropped after a warning, and the range below covers only the
                 ' rows copied.
                 If intRow >= (m_intRowMax - 1) - intRowTop Then
-                    strObj = "出力データ行数が Excel が扱える行数の上限を上回りましたので" & vbCrLf & "残りの行を切り捨てます。"
-                    MsgBox(strObj, MsgBoxStyle.Exclamation, mcst_strProgramName)
+                    strMessage = "出力データ行数が Excel が扱える行数の上限を上回りましたので" & vbCrLf & "残りの行を切り捨てます。"
+                    MsgBox(strMessage, MsgBoxStyle.Exclamation, mcst_strProgramName)
                     intRowCount = intRow + 1
                     Exit For
                 End If
@@ -470,11 +466,11 @@ Public Class mngExcelD
         Catch ex As Exception
 
             If (m_blnErrorMessage = True) Then
-                strObj = "Cell(" & intRow & ", " & intCol & ") へのデータテーブルのセットに失敗しました。"
+                strMessage = "Cell(" & intRow & ", " & intCol & ") へのデータテーブルのセットに失敗しました。"
             Else
-                strObj = ex.Message
+                strMessage = ex.Message
             End If
-            MsgBox(strObj, MsgBoxStyle.Critical, mcst_strProgramName)
+            MsgBox(strMessage, MsgBoxStyle.Critical, mcst_strProgramName)
             Call gsub_setClose()
         End Try
     End Sub
@@ -639,7 +635,6 @@ Public Class mngExcelD
         Dim objSheet As Excel.Worksheet = Nothing
         Dim strSheetNames() As String = Nothing
         '
-        objSheet = Nothing
         ' Worksheets is 1-based while the array is 0-based, hence intCounter + 1. The array grows
         ' by one element per sheet, and names are trimmed.
         For intCounter = 0 To m_objExcelBook.Worksheets.Count - 1
@@ -693,10 +688,8 @@ Public Class mngExcelD
         Dim objDataTable As DataTable = Nothing
         Dim objDataRow As DataRow = Nothing
         Dim objDataColumn As DataColumn
-        Dim strMessage As String
         Dim strFileNames() As String
         strFileNames = mfnc_strFileNames(strPath)
-        strMessage = ""
         ' With no matching files the result is Nothing rather than an empty table. Otherwise the
         ' table has one String column, "FileName".
         If Not strFileNames Is Nothing Then

@@ -128,7 +128,7 @@ Public Class mngExcelD
     End Sub
 
     '=========================================================
-    '== 追加された新規ファイルのＨｙs :  読み込み/書き込みの共用 ==
+    '== 指定されたファイルを指定シートで開く :  読み込み/書き込みの共用 ==
     '--引数　：　 strReadFileName 	:	指定された　読み込みエクセルファイル　を開く '
     '============================================================================='
     Public Sub New(ByVal strReadFileName As String, ByVal intSheetNo As Integer)
@@ -163,7 +163,7 @@ Public Class mngExcelD
 
 
     '=========================================================
-    '== 追加された新規ファイルのＨｙs :  読み込み/書き込みの共用 ==
+    '== 指定されたファイルを指定シートで開く :  読み込み/書き込みの共用 ==
     '--引数　：　 strReadFileName 	:	指定された　読み込みエクセルファイル　を開く '
     '============================================================================='
     Public Sub New(ByVal strReadFileName As String, ByVal strSheetName As String)
@@ -407,8 +407,8 @@ Public Class mngExcelD
     '==================================================================
     '== 読み込み/書き込みの共用 ==
     '==================================================================
-    '--引数　：　 intRowTop 	: 書き込み開始位置となる 出し笶^セルのＲｏｗ#'
-    '--引数　：　 intColLeft 	: 書き込み開始位置となる 出し笶^セルのＣｏｌ#'
+    '--引数　：　 intRowTop 	: 書き込み開始位置となる 左上セルのＲｏｗ#'
+    '--引数　：　 intColLeft 	: 書き込み開始位置となる 左上セルのＣｏｌ#'
     '--引数　：　 objDataTable 	: 書き込むデータＴａｂｌｅ'
     '--引数　：　 blnTitle 	: 項目名を出力する場合         'Ｔｒｕe' 指定 デフォルト  'True '
     '------------------------------------------------'
@@ -531,7 +531,7 @@ Public Class mngExcelD
     '== エクセルオブジェクトを解放する :  読み込み/書き込み ==
     '---------------------------------------------------------
     Public Sub gsub_setClose()
-        '-- Excel abobjExcelSheet オブジェクトの解放
+        '-- Excel objExcelSheet オブジェクトの解放
         msub_setReleaseComObject(m_objExcelSheet)
         ' Release order is sheet, then book, then application, so no reference is held into a
         ' workbook being closed or an Excel being quit. Every field is set to Nothing and checked
